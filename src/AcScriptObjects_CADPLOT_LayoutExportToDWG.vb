@@ -145,113 +145,7 @@ Public Class AcScriptObjects_CADPLOT_LayoutExportToDWG
 
         If IsActivated(Asm) Then
 
-            ' = = = = = = = = = =
-
-            Dim oLayouts As New List(Of String)
-
-            ' Layout names are read first in a read-only transaction, which is disposed before
-            ' any command is sent.
-            Dim tr As Transaction = Nothing
-            Try
-                tr = AcadDoc.Database.TransactionManager.StartTransaction
-                Dim oDBLayouts As DBDictionary = tr.GetObject(AcadDoc.Database.LayoutDictionaryId, OpenMode.ForRead)
-                For Each oDBLayout As DBDictionaryEntry In oDBLayouts
-                    Dim layoutId As ObjectId = oDBLayout.Value
-                    ' Invalid or erased dictionary entries are skipped.
-                    If layoutId.IsValid Then
-                        If Not layoutId.IsErased Then
-                            Dim layout As Layout = tr.GetObject(layoutId, OpenMode.ForRead)
-                            oLayouts.Add(layout.LayoutName)
-                        End If
-                    End If
-                Next
-            Catch ex As Exception
-                If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Auswertung der Layouts.", ex)
-                Else
-                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error evaluating layouts", ex)
-                End If
-            Finally
-                If tr IsNot Nothing Then
-                    tr.Dispose()
-                    tr = Nothing
-                End If
-            End Try
-
-            Dim oViewportsCreated As Integer = 0
-            Dim oDocLock As DocumentLock = Nothing
-            Try
-
-                ' Drops the last four characters, the ".dwg" extension, so only the name goes
-                ' into the template.
-                Dim sFileNameWithoutExt As String = Left(AcadDoc.Name, AcadDoc.Database.Filename.Length - 4)
-                ' With FILEDIA at 0, EXPORTLAYOUT reads the file name from the command line
-                ' instead of opening a dialog.
-                Application.SetSystemVariable("FILEDIA", 0)
-
-                ' ======================================================================
-                ' Schalten CTAB auf das entsprechende Layout (muss ja irgendwo passieren)
-                For Each sLayout As String In oLayouts
-
-                    ' The model space has its own entry in the layout dictionary and is not
-                    ' exported.
-                    If sLayout.ToUpper = "MODEL" Then
-                        Continue For
-                    End If
-                    Dim sFileNameDWG As String = getExportFileName(sFileNameWithoutExt, sLayout)
-
-                    ' Skipped layouts are not counted in oViewportsCreated.
-                    If My.Computer.FileSystem.FileExists(sFileNameDWG) AndAlso pOverwrite = False Then
-                        Continue For ' Datei vorhanden und kein Überschreiben
-                    End If
-
-                    ' One LISP call per layout: CTAB makes the layout current, then
-                    ' EXPORTLAYOUT writes it; "_." selects the English, non-redefined command.
-                    Dim sCmd As String = "(command " & Chr(34) & "CTAB" & Chr(34) & " "
-                    ' Backslashes and double quotes in the layout name are escaped so the LISP
-                    ' string stays intact.
-                    sCmd += Chr(34) & sLayout.Replace("\", "\\").Replace(Chr(34), "\" & Chr(34)) & Chr(34) & " "
-                    sCmd += Chr(34) & "_.EXPORTLAYOUT" & Chr(34) & " "
-                    ' Backslashes become forward slashes, which LISP accepts as path
-                    ' separators without escaping; the trailing vbCr submits the line like
-                    ' Enter.
-                    sCmd += Chr(34) & sFileNameDWG.Replace("\", "/").Replace(Chr(34), "\" & Chr(34)) & Chr(34) & ")" + vbCr
-
-                    ' The commands are only queued and run after this method returns, so
-                    ' oViewportsCreated counts queued exports, not files written, and errors
-                    ' inside them are not caught here.
-                    AcadDoc.SendStringToExecute(sCmd, True, True, True)
-                    oViewportsCreated += 1
-
-                Next
-
-            Catch ex As Exception
-                If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Schalten durch Layouts.", ex)
-                Else
-                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error switching through layouts", ex)
-                End If
-            Finally
-                If tr IsNot Nothing Then
-                    tr.Dispose()
-                    tr = Nothing
-                End If
-                If oDocLock IsNot Nothing Then
-                    oDocLock.Dispose()
-                    oDocLock = Nothing
-                End If
-                ' Must still be 0 when the queued EXPORTLAYOUT calls run after this method
-                ' returns, or they would ask for the file in a dialog.
-                Application.SetSystemVariable("FILEDIA", 0)
-            End Try
-
-            ' = = = = = = = = = = 
-
-            If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Layouts exportiert: " + oViewportsCreated.ToString, True, False, True)
-            Else
-                TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Layouts exported: " + oViewportsCreated.ToString, True, False, True)
-            End If
+            exportLayouts(AcadDoc)
 
         Else
             If LanguageCodeShort.ToUpper.StartsWith("DE") Then
@@ -265,6 +159,119 @@ Public Class AcScriptObjects_CADPLOT_LayoutExportToDWG
 
         Return bRes
     End Function
+
+    ''' <summary>The job behind the licence check: hands the host one export command per paper layout.</summary>
+    Friend Sub exportLayouts(ByVal AcadDoc As Bricscad.ApplicationServices.Document)
+
+        ' = = = = = = = = = =
+
+        Dim oLayouts As New List(Of String)
+
+        ' Layout names are read first in a read-only transaction, which is disposed before
+        ' any command is sent.
+        Dim tr As Transaction = Nothing
+        Try
+            tr = AcadDoc.Database.TransactionManager.StartTransaction
+            Dim oDBLayouts As DBDictionary = tr.GetObject(AcadDoc.Database.LayoutDictionaryId, OpenMode.ForRead)
+            For Each oDBLayout As DBDictionaryEntry In oDBLayouts
+                Dim layoutId As ObjectId = oDBLayout.Value
+                ' Invalid or erased dictionary entries are skipped.
+                If layoutId.IsValid Then
+                    If Not layoutId.IsErased Then
+                        Dim layout As Layout = tr.GetObject(layoutId, OpenMode.ForRead)
+                        oLayouts.Add(layout.LayoutName)
+                    End If
+                End If
+            Next
+        Catch ex As Exception
+            If LanguageCodeShort.ToUpper.StartsWith("DE") Then
+                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Auswertung der Layouts.", ex)
+            Else
+                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error evaluating layouts", ex)
+            End If
+        Finally
+            If tr IsNot Nothing Then
+                tr.Dispose()
+                tr = Nothing
+            End If
+        End Try
+
+        Dim oViewportsCreated As Integer = 0
+        Dim oDocLock As DocumentLock = Nothing
+        Try
+
+            ' Drops the last four characters, the ".dwg" extension, so only the name goes
+            ' into the template.
+            Dim sFileNameWithoutExt As String = Left(AcadDoc.Name, AcadDoc.Database.Filename.Length - 4)
+            ' With FILEDIA at 0, EXPORTLAYOUT reads the file name from the command line
+            ' instead of opening a dialog.
+            Application.SetSystemVariable("FILEDIA", 0)
+
+            ' ======================================================================
+            ' Schalten CTAB auf das entsprechende Layout (muss ja irgendwo passieren)
+            For Each sLayout As String In oLayouts
+
+                ' The model space has its own entry in the layout dictionary and is not
+                ' exported.
+                If sLayout.ToUpper = "MODEL" Then
+                    Continue For
+                End If
+                Dim sFileNameDWG As String = getExportFileName(sFileNameWithoutExt, sLayout)
+
+                ' Skipped layouts are not counted in oViewportsCreated.
+                If My.Computer.FileSystem.FileExists(sFileNameDWG) AndAlso pOverwrite = False Then
+                    Continue For ' Datei vorhanden und kein Überschreiben
+                End If
+
+                ' One LISP call per layout: CTAB makes the layout current, then
+                ' EXPORTLAYOUT writes it; "_." selects the English, non-redefined command.
+                Dim sCmd As String = "(command " & Chr(34) & "CTAB" & Chr(34) & " "
+                ' Backslashes and double quotes in the layout name are escaped so the LISP
+                ' string stays intact.
+                sCmd += Chr(34) & sLayout.Replace("\", "\\").Replace(Chr(34), "\" & Chr(34)) & Chr(34) & " "
+                sCmd += Chr(34) & "_.EXPORTLAYOUT" & Chr(34) & " "
+                ' Backslashes become forward slashes, which LISP accepts as path
+                ' separators without escaping; the trailing vbCr submits the line like
+                ' Enter.
+                sCmd += Chr(34) & sFileNameDWG.Replace("\", "/").Replace(Chr(34), "\" & Chr(34)) & Chr(34) & ")" + vbCr
+
+                ' The commands are only queued and run after this method returns, so
+                ' oViewportsCreated counts queued exports, not files written, and errors
+                ' inside them are not caught here.
+                AcadDoc.SendStringToExecute(sCmd, True, True, True)
+                oViewportsCreated += 1
+
+            Next
+
+        Catch ex As Exception
+            If LanguageCodeShort.ToUpper.StartsWith("DE") Then
+                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Schalten durch Layouts.", ex)
+            Else
+                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error switching through layouts", ex)
+            End If
+        Finally
+            If tr IsNot Nothing Then
+                tr.Dispose()
+                tr = Nothing
+            End If
+            If oDocLock IsNot Nothing Then
+                oDocLock.Dispose()
+                oDocLock = Nothing
+            End If
+            ' Must still be 0 when the queued EXPORTLAYOUT calls run after this method
+            ' returns, or they would ask for the file in a dialog.
+            Application.SetSystemVariable("FILEDIA", 0)
+        End Try
+
+        ' = = = = = = = = = = 
+
+        If LanguageCodeShort.ToUpper.StartsWith("DE") Then
+            TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Layouts exportiert: " + oViewportsCreated.ToString, True, False, True)
+        Else
+            TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Layouts exported: " + oViewportsCreated.ToString, True, False, True)
+        End If
+
+    End Sub
 
     Private Function getExportFileName(ByVal DwgFileName As String, ByVal LayoutName As String) As String
         Dim sFileNameWithoutExt As String = DwgFileName

@@ -116,56 +116,9 @@ Public Class AcScriptObjects_CADPLOT_LayoutFromBlock
 	Public Overrides Function executeFunction(AcadDoc As Bricscad.ApplicationServices.Document) As Boolean
 		Dim retOK As Boolean = True
 
-		Dim NumOfLayoutsCreated As Integer = 0
-
 		If Me.IsActivated(System.Reflection.Assembly.GetExecutingAssembly) Then
 
-			' A semicolon is turned into a comma, so either separator works. An empty filter
-			' becomes "*" and selects every block or layer.
-			Dim tmpBlNmFilter As String = pBlockNameFilter.Trim.Replace(";", ",")
-			If retOK AndAlso String.IsNullOrEmpty(tmpBlNmFilter) Then tmpBlNmFilter = "*"
-			Dim tmpLayNmFilter As String = pLayerNameFilter.Trim.Replace(";", ",")
-			If retOK AndAlso String.IsNullOrEmpty(tmpLayNmFilter) Then tmpLayNmFilter = "*"
-			Dim tmpAttName As String = pLayoutNameFromAtt
-
-			Dim tmpLayoutDefs As SortedList(Of String, myLayoutDef) = Nothing
-			If retOK Then
-				tmpLayoutDefs = myLayoutDef.getLayoutDefsFromBlocks(AcadDoc, tmpBlNmFilter, tmpLayNmFilter, tmpAttName)
-				' Nothing and an empty list are both treated as "no blocks", which stops the
-				' run before any page setup is touched.
-				If tmpLayoutDefs Is Nothing OrElse Not tmpLayoutDefs.Count > 0 Then
-					If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-						TORTERIOTls.MessageAdd2("Keine Blöcke für Layoutdefinitionen auswertbar.", Nothing, TORTERIOTls.MsgTypes.All, False, Nothing)
-					Else
-						TORTERIOTls.MessageAdd2("No Blocks to evaluate for layout creation.", Nothing, TORTERIOTls.MsgTypes.All, False, Nothing)
-					End If
-					retOK = False
-				End If
-			End If
-
-			Dim tmpBaseName As String = pPageSetupName
-			Dim tmpPageSetupDef As myPageSetup = Nothing
-			If retOK Then
-				tmpPageSetupDef = myPageSetup.getPageSetupDef(AcadDoc, tmpBaseName)
-				If tmpPageSetupDef Is Nothing Then
-					If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-						TORTERIOTls.MessageAdd2("Keine Seiteneinrichungen/Pagesetups auswertbar.", Nothing, TORTERIOTls.MsgTypes.All, False, Nothing)
-					Else
-						TORTERIOTls.MessageAdd2("No pagesetups evaluated.", Nothing, TORTERIOTls.MsgTypes.All, False, Nothing)
-					End If
-					retOK = False
-				End If
-			End If
-
-			' Each step runs only if the one before succeeded. The created count is printed
-			' even when it is zero.
-			If retOK Then NumOfLayoutsCreated = createLayouts(AcadDoc, tmpLayoutDefs, tmpPageSetupDef)
-
-			If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-				TORTERIOAcCon.AcSendMessage("Layouts erstellt: " & NumOfLayoutsCreated.ToString, True, False, True)
-			Else
-				TORTERIOAcCon.AcSendMessage("Layouts created: " & NumOfLayoutsCreated.ToString, True, False, True)
-			End If
+			retOK = createLayoutsFromBlocks(AcadDoc)
 
 		Else
 			If LanguageCodeShort.ToUpper.StartsWith("DE") Then
@@ -177,6 +130,64 @@ Public Class AcScriptObjects_CADPLOT_LayoutFromBlock
 		End If
 		' Returns False when the module is not activated, no blocks are found, or no page
 		' setup is found. Errors inside createLayouts still return True, with a lower count.
+		Return retOK
+	End Function
+	''' <summary>
+	''' The job behind the licence check: one layout with a viewport per matching block in modelspace.
+	''' False when no block or no page setup is found.
+	''' </summary>
+	Friend Function createLayoutsFromBlocks(AcadDoc As Bricscad.ApplicationServices.Document) As Boolean
+		Dim retOK As Boolean = True
+
+		Dim NumOfLayoutsCreated As Integer = 0
+
+		' A semicolon is turned into a comma, so either separator works. An empty filter
+		' becomes "*" and selects every block or layer.
+		Dim tmpBlNmFilter As String = pBlockNameFilter.Trim.Replace(";", ",")
+		If retOK AndAlso String.IsNullOrEmpty(tmpBlNmFilter) Then tmpBlNmFilter = "*"
+		Dim tmpLayNmFilter As String = pLayerNameFilter.Trim.Replace(";", ",")
+		If retOK AndAlso String.IsNullOrEmpty(tmpLayNmFilter) Then tmpLayNmFilter = "*"
+		Dim tmpAttName As String = pLayoutNameFromAtt
+
+		Dim tmpLayoutDefs As SortedList(Of String, myLayoutDef) = Nothing
+		If retOK Then
+			tmpLayoutDefs = myLayoutDef.getLayoutDefsFromBlocks(AcadDoc, tmpBlNmFilter, tmpLayNmFilter, tmpAttName)
+			' Nothing and an empty list are both treated as "no blocks", which stops the
+			' run before any page setup is touched.
+			If tmpLayoutDefs Is Nothing OrElse Not tmpLayoutDefs.Count > 0 Then
+				If LanguageCodeShort.ToUpper.StartsWith("DE") Then
+					TORTERIOTls.MessageAdd2("Keine Blöcke für Layoutdefinitionen auswertbar.", Nothing, TORTERIOTls.MsgTypes.All, False, Nothing)
+				Else
+					TORTERIOTls.MessageAdd2("No Blocks to evaluate for layout creation.", Nothing, TORTERIOTls.MsgTypes.All, False, Nothing)
+				End If
+				retOK = False
+			End If
+		End If
+
+		Dim tmpBaseName As String = pPageSetupName
+		Dim tmpPageSetupDef As myPageSetup = Nothing
+		If retOK Then
+			tmpPageSetupDef = myPageSetup.getPageSetupDef(AcadDoc, tmpBaseName)
+			If tmpPageSetupDef Is Nothing Then
+				If LanguageCodeShort.ToUpper.StartsWith("DE") Then
+					TORTERIOTls.MessageAdd2("Keine Seiteneinrichungen/Pagesetups auswertbar.", Nothing, TORTERIOTls.MsgTypes.All, False, Nothing)
+				Else
+					TORTERIOTls.MessageAdd2("No pagesetups evaluated.", Nothing, TORTERIOTls.MsgTypes.All, False, Nothing)
+				End If
+				retOK = False
+			End If
+		End If
+
+		' Each step runs only if the one before succeeded. The created count is printed
+		' even when it is zero.
+		If retOK Then NumOfLayoutsCreated = createLayouts(AcadDoc, tmpLayoutDefs, tmpPageSetupDef)
+
+		If LanguageCodeShort.ToUpper.StartsWith("DE") Then
+			TORTERIOAcCon.AcSendMessage("Layouts erstellt: " & NumOfLayoutsCreated.ToString, True, False, True)
+		Else
+			TORTERIOAcCon.AcSendMessage("Layouts created: " & NumOfLayoutsCreated.ToString, True, False, True)
+		End If
+
 		Return retOK
 	End Function
 	Private Function createLayouts(ByRef AcadDoc As Bricscad.ApplicationServices.Document, ByRef LayoutDefs As SortedList(Of String, myLayoutDef), ByRef PageSetupDef As myPageSetup) As Integer

@@ -1,3 +1,5 @@
+Imports System.ComponentModel
+
 Namespace Global.CBoxTools
 
     ''' <summary>
@@ -8,13 +10,20 @@ Namespace Global.CBoxTools
 
 #Region "Item-Information, name, description"
 
+        <Browsable(False)>
         Public MustOverride ReadOnly Property AcScriptItemName As String
+        <Browsable(False)>
         Public MustOverride ReadOnly Property AcScriptItemDescription As String
+        <Browsable(False)>
         Public MustOverride ReadOnly Property AcScriptItemGroupName As String
+        <Browsable(False)>
         Public MustOverride ReadOnly Property AcScriptItemEnabled As Boolean
+        <Browsable(False)>
         Public MustOverride ReadOnly Property AcScriptItemName_DISPLAY As String
         Public MustOverride Function AcScriptItemDescriptionsLong() As String
+        <Browsable(False)>
         Public MustOverride ReadOnly Property DateFunctionIntroduction As String
+        <Browsable(False)>
         Public MustOverride ReadOnly Property DateFunctionLastUpdate As String
 
 #End Region
@@ -23,10 +32,13 @@ Namespace Global.CBoxTools
 
 #Region "TORTERIORegApp Registration"
 
+        <Browsable(False)>
         Public MustOverride ReadOnly Property TORTERIORegAppName As String
+        <Browsable(False)>
         Public MustOverride ReadOnly Property TORTERIORegAppID As String
 
         ''' <summary>Companies the module is limited to; empty when it is not limited.</summary>
+        <Browsable(False)>
         Public Overridable ReadOnly Property ModuleLimitedToCompanies As String
             Get
                 Return ""

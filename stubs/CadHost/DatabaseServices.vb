@@ -118,7 +118,6 @@ Namespace Teigha.DatabaseServices
         Public ReadOnly Property LayoutDictionaryId As ObjectId
         Public ReadOnly Property PlotSettingsDictionaryId As ObjectId
         Public Property Clayer As ObjectId
-        Friend CurrentLayoutName As String = "Model"
 
         Public Sub New()
             Dim layers As New LayerTable()
@@ -268,24 +267,11 @@ Namespace Teigha.DatabaseServices
     Public Class LayoutManager
         Public Shared ReadOnly Property Current As New LayoutManager()
 
-        Private ReadOnly Property Db As Database
-            Get
-                Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
-            End Get
-        End Property
-
         Public Function CreateLayout(Name As String) As ObjectId
-            Return Db.AddLayout(Name)
+            Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database.AddLayout(Name)
         End Function
 
-        Public Property CurrentLayout As String
-            Get
-                Return Db.CurrentLayoutName
-            End Get
-            Set(value As String)
-                Db.CurrentLayoutName = value
-            End Set
-        End Property
+        Public Property CurrentLayout As String = "Model"
     End Class
 
     Public Class Entity

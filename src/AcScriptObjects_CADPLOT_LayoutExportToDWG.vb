@@ -198,6 +198,7 @@ Public Class AcScriptObjects_CADPLOT_LayoutExportToDWG
 
         Dim oViewportsCreated As Integer = 0
         Dim oDocLock As DocumentLock = Nothing
+        Dim oFileDia As Object = Application.GetSystemVariable("FILEDIA")
         Try
 
             ' Drops the last four characters, the ".dwg" extension, so only the name goes
@@ -259,8 +260,10 @@ Public Class AcScriptObjects_CADPLOT_LayoutExportToDWG
                 oDocLock = Nothing
             End If
             ' Must still be 0 when the queued EXPORTLAYOUT calls run after this method
-            ' returns, or they would ask for the file in a dialog.
+            ' returns, or they would ask for the file in a dialog. The setvar queued after
+            ' them gives FILEDIA back the value it had before.
             Application.SetSystemVariable("FILEDIA", 0)
+            AcadDoc.SendStringToExecute("(setvar " & Chr(34) & "FILEDIA" & Chr(34) & " " & oFileDia.ToString & ")" + vbCr, True, True, True)
         End Try
 
         ' = = = = = = = = = = 

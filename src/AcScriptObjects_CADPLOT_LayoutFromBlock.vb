@@ -179,8 +179,11 @@ Public Class AcScriptObjects_CADPLOT_LayoutFromBlock
 		End If
 
 		' Each step runs only if the one before succeeded. The created count is printed
-		' even when it is zero.
-		If retOK Then NumOfLayoutsCreated = createLayouts(AcadDoc, tmpLayoutDefs, tmpPageSetupDef)
+		' even when it is zero; a run that creates none of the layouts has failed.
+		If retOK Then
+			NumOfLayoutsCreated = createLayouts(AcadDoc, tmpLayoutDefs, tmpPageSetupDef)
+			retOK = NumOfLayoutsCreated > 0
+		End If
 
 		If LanguageCodeShort.ToUpper.StartsWith("DE") Then
 			TORTERIOAcCon.AcSendMessage("Layouts erstellt: " & NumOfLayoutsCreated.ToString, True, False, True)
@@ -260,10 +263,17 @@ Public Class AcScriptObjects_CADPLOT_LayoutFromBlock
 
 			Next
 
-			' If anything above throws, the exception is swallowed and the transaction is
-			' disposed without commit, so its viewports and copied settings are discarded.
+			' If anything above throws, the error is shown, the count goes back to zero and
+			' the transaction is disposed without commit, so its viewports and copied
+			' settings are discarded.
 			trAct.Commit()
 		Catch ex As System.Exception
+			retval = 0
+			If LanguageCodeShort.ToUpper.StartsWith("DE") Then
+				TORTERIOTls.MessageAdd2("Fehler beim Erstellen der Layouts.", ex, TORTERIOTls.MsgTypes.All, False, Nothing)
+			Else
+				TORTERIOTls.MessageAdd2("Error creating layouts.", ex, TORTERIOTls.MsgTypes.All, False, Nothing)
+			End If
 		Finally
 			If trAct IsNot Nothing Then
 				trAct.Dispose()
@@ -534,7 +544,7 @@ Public Class AcScriptObjects_CADPLOT_LayoutFromBlock
 
 					If tmpBRClone.AttributeCollection IsNot Nothing Then
 						For Each attRefId In tmpBRClone.AttributeCollection
-							Dim attRef As AttributeReference = DirectCast(attRefId, AttributeReference)
+							Dim attRef As AttributeReference = DirectCast(TrAct.GetObject(attRefId, OpenMode.ForWrite), AttributeReference)
 							' The tag is matched with Like, so the property may hold
 							' wildcards. If several tags match, the last one read sets the
 							' name.

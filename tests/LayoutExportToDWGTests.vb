@@ -14,6 +14,7 @@ Public Class LayoutExportToDWGTests
         Assert.Equal(0, Application.GetSystemVariable("FILEDIA"))
         Assert.Equal({"(command ""CTAB"" ""Layout1"" ""_.EXPORTLAYOUT"" """ & plan & "_Layout1.DWG"")",
                       "(command ""CTAB"" ""A1"" ""_.EXPORTLAYOUT"" """ & plan & "_A1.DWG"")",
+                      "(setvar ""FILEDIA"" 1)",
                       "Layouts exported: 2"},
                      output.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries))
     End Sub

@@ -29,7 +29,7 @@ Public Class LayoutFromBlockTests
         Assert.Contains("Layouts created: 2", output)
         Assert.Equal({"Model", "Layout1", "S1", "S2"}, Layouts(doc).Keys)
         Assert.Equal("A3.pc3", Layouts(doc)("S2").PlotConfigurationName)
-        Assert.Equal("S2", turned.AttributeCollection.Cast(Of AttributeReference).Single().TextString)
+        Assert.Equal("S2", DirectCast(doc.Database.TransactionManager.StartTransaction().GetObject(turned.AttributeCollection.Cast(Of ObjectId).Single(), OpenMode.ForRead), AttributeReference).TextString)
         AssertAt(210, 148.5, ViewportOf(doc, "S1").ViewTarget)
         Dim vp As Viewport = ViewportOf(doc, "S2")
         Assert.Equal(210, vp.Width, 6)
@@ -107,6 +107,15 @@ Public Class LayoutFromBlockTests
         Assert.Contains("No pagesetups evaluated.", CommandLine(Sub() result = job.createLayoutsFromBlocks(doc)))
         Assert.False(result)
         Assert.Equal({"Model", "Layout1"}, Layouts(doc).Keys)
+
+        ' A1 is made, then the taken name Layout1 fails: the run is shown as failed, with no layout counted.
+        AddFrame(doc, 1000, 0, "0", "A1")
+        AddFrame(doc, 2000, 0, "0", "Layout1")
+        job.PageSetupNameFilter = "A3"
+        Dim output As String = CommandLine(Sub() result = job.createLayoutsFromBlocks(doc))
+        Assert.Contains("Layouts created: 0", output)
+        Assert.Contains("Error creating layouts.", output)
+        Assert.False(result)
     End Sub
 
 End Class

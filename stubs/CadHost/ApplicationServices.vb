@@ -7,7 +7,8 @@ Imports Teigha.DatabaseServices
 Namespace Bricscad.ApplicationServices
 
     Public Class Application
-        Private Shared ReadOnly SystemVariables As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+        ' File dialogs are on (FILEDIA 1) until something turns them off.
+        Private Shared ReadOnly SystemVariables As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase) From {{"FILEDIA", 1}}
 
         Public Shared ReadOnly Property DocumentManager As New DocumentCollection()
 

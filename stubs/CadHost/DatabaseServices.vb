@@ -322,15 +322,22 @@ Namespace Teigha.DatabaseServices
         Public Property Tag As String = ""
     End Class
 
-    ''' <summary>Yields the AttributeReference objects themselves.</summary>
+    ''' <summary>Yields the ObjectId of each attribute.</summary>
     Public Class AttributeCollection
         Implements IEnumerable
 
-        Private ReadOnly Items As New List(Of AttributeReference)
+        Private ReadOnly Owner As BlockReference
+        Private ReadOnly Items As New List(Of ObjectId)
 
-        Public Sub AppendAttribute(Attribute As AttributeReference)
-            Items.Add(Attribute)
+        Friend Sub New(Owner As BlockReference)
+            Me.Owner = Owner
         End Sub
+
+        ''' <summary>Gives Attribute its id in the drawing of the block reference that it is added to.</summary>
+        Public Function AppendAttribute(Attribute As AttributeReference) As ObjectId
+            Items.Add(Attribute.AddTo(Owner.Database))
+            Return Attribute.ObjectId
+        End Function
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return Items.GetEnumerator()
@@ -344,11 +351,12 @@ Namespace Teigha.DatabaseServices
         ''' <summary>Radians, counter-clockwise about the Z axis through Position.</summary>
         Public Property Rotation As Double
         Public ReadOnly Property BlockTableRecord As ObjectId
-        Public ReadOnly Property AttributeCollection As New AttributeCollection()
+        Public ReadOnly Property AttributeCollection As AttributeCollection
 
         Public Sub New(Position As Point3d, BlockTableRecord As ObjectId)
             Me.Position = Position
             Me.BlockTableRecord = BlockTableRecord
+            _AttributeCollection = New AttributeCollection(Me)
         End Sub
 
         ' An ordinary block is its own dynamic block definition.
@@ -386,9 +394,9 @@ Namespace Teigha.DatabaseServices
         ''' <summary>A copy in no drawing, whose attributes are copies too.</summary>
         Public Overrides Function Clone() As Object
             Dim copy As BlockReference = DirectCast(MyBase.Clone(), BlockReference)
-            copy._AttributeCollection = New AttributeCollection()
-            For Each attribute As AttributeReference In AttributeCollection
-                copy.AttributeCollection.AppendAttribute(DirectCast(attribute.Clone(), AttributeReference))
+            copy._AttributeCollection = New AttributeCollection(copy)
+            For Each id As ObjectId In AttributeCollection
+                copy.AttributeCollection.AppendAttribute(DirectCast(id.Target.Clone(), AttributeReference))
             Next
             Return copy
         End Function

@@ -128,13 +128,13 @@ Public Class AcScriptObjects_CADPLOT_LayoutFromBlock
 			End If
 			retOK = False
 		End If
-		' Returns False when the module is not activated, no blocks are found, or no page
-		' setup is found. Errors inside createLayouts still return True, with a lower count.
+		' Returns False when the module is not activated, no blocks are found, no page
+		' setup is found, or createLayouts fails and creates no layout.
 		Return retOK
 	End Function
 	''' <summary>
 	''' The job behind the licence check: one layout with a viewport per matching block in modelspace.
-	''' False when no block or no page setup is found.
+	''' False when no block or no page setup is found, or when no layout is created.
 	''' </summary>
 	Friend Function createLayoutsFromBlocks(AcadDoc As Bricscad.ApplicationServices.Document) As Boolean
 		Dim retOK As Boolean = True

@@ -334,10 +334,9 @@ Namespace Teigha.DatabaseServices
         End Sub
 
         ''' <summary>Gives Attribute its id in the drawing of the block reference that it is added to.</summary>
-        Public Function AppendAttribute(Attribute As AttributeReference) As ObjectId
+        Public Sub AppendAttribute(Attribute As AttributeReference)
             Items.Add(Attribute.AddTo(Owner.Database))
-            Return Attribute.ObjectId
-        End Function
+        End Sub
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return Items.GetEnumerator()

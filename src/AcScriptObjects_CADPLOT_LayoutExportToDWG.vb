@@ -139,7 +139,6 @@ Public Class AcScriptObjects_CADPLOT_LayoutExportToDWG
         ' Stays True even when errors are reported below; only a missing activation returns
         ' False.
         Dim bRes As Boolean = True
-        Dim EntitiesProcessed As Integer = 0
 
         Dim Asm As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
 
@@ -196,7 +195,7 @@ Public Class AcScriptObjects_CADPLOT_LayoutExportToDWG
             End If
         End Try
 
-        Dim oViewportsCreated As Integer = 0
+        Dim oLayoutsExported As Integer = 0
         Dim oDocLock As DocumentLock = Nothing
         Dim oFileDia As Object = Application.GetSystemVariable("FILEDIA")
         Try
@@ -219,7 +218,7 @@ Public Class AcScriptObjects_CADPLOT_LayoutExportToDWG
                 End If
                 Dim sFileNameDWG As String = getExportFileName(sFileNameWithoutExt, sLayout)
 
-                ' Skipped layouts are not counted in oViewportsCreated.
+                ' Skipped layouts are not counted in oLayoutsExported.
                 If My.Computer.FileSystem.FileExists(sFileNameDWG) AndAlso pOverwrite = False Then
                     Continue For ' Datei vorhanden und kein Überschreiben
                 End If
@@ -237,10 +236,10 @@ Public Class AcScriptObjects_CADPLOT_LayoutExportToDWG
                 sCmd += Chr(34) & sFileNameDWG.Replace("\", "/").Replace(Chr(34), "\" & Chr(34)) & Chr(34) & ")" + vbCr
 
                 ' The commands are only queued and run after this method returns, so
-                ' oViewportsCreated counts queued exports, not files written, and errors
+                ' oLayoutsExported counts queued exports, not files written, and errors
                 ' inside them are not caught here.
                 AcadDoc.SendStringToExecute(sCmd, True, True, True)
-                oViewportsCreated += 1
+                oLayoutsExported += 1
 
             Next
 
@@ -269,9 +268,9 @@ Public Class AcScriptObjects_CADPLOT_LayoutExportToDWG
         ' = = = = = = = = = = 
 
         If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-            TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Layouts exportiert: " + oViewportsCreated.ToString, True, False, True)
+            TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Layouts exportiert: " + oLayoutsExported.ToString, True, False, True)
         Else
-            TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Layouts exported: " + oViewportsCreated.ToString, True, False, True)
+            TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Layouts exported: " + oLayoutsExported.ToString, True, False, True)
         End If
 
     End Sub

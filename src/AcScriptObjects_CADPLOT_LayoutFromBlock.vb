@@ -147,11 +147,10 @@ Public Class AcScriptObjects_CADPLOT_LayoutFromBlock
 		If retOK AndAlso String.IsNullOrEmpty(tmpBlNmFilter) Then tmpBlNmFilter = "*"
 		Dim tmpLayNmFilter As String = pLayerNameFilter.Trim.Replace(";", ",")
 		If retOK AndAlso String.IsNullOrEmpty(tmpLayNmFilter) Then tmpLayNmFilter = "*"
-		Dim tmpAttName As String = pLayoutNameFromAtt
 
 		Dim tmpLayoutDefs As SortedList(Of String, myLayoutDef) = Nothing
 		If retOK Then
-			tmpLayoutDefs = myLayoutDef.getLayoutDefsFromBlocks(AcadDoc, tmpBlNmFilter, tmpLayNmFilter, tmpAttName)
+			tmpLayoutDefs = myLayoutDef.getLayoutDefsFromBlocks(AcadDoc, tmpBlNmFilter, tmpLayNmFilter, pLayoutNameFromAtt)
 			' Nothing and an empty list are both treated as "no blocks", which stops the
 			' run before any page setup is touched.
 			If tmpLayoutDefs Is Nothing OrElse Not tmpLayoutDefs.Count > 0 Then
@@ -164,10 +163,9 @@ Public Class AcScriptObjects_CADPLOT_LayoutFromBlock
 			End If
 		End If
 
-		Dim tmpBaseName As String = pPageSetupName
 		Dim tmpPageSetupDef As myPageSetup = Nothing
 		If retOK Then
-			tmpPageSetupDef = myPageSetup.getPageSetupDef(AcadDoc, tmpBaseName)
+			tmpPageSetupDef = myPageSetup.getPageSetupDef(AcadDoc, pPageSetupName)
 			If tmpPageSetupDef Is Nothing Then
 				If LanguageCodeShort.ToUpper.StartsWith("DE") Then
 					TORTERIOTls.MessageAdd2("Keine Seiteneinrichungen/Pagesetups auswertbar.", Nothing, TORTERIOTls.MsgTypes.All, False, Nothing)
@@ -237,7 +235,7 @@ Public Class AcScriptObjects_CADPLOT_LayoutFromBlock
 				MyViewPort.Width = Def.Length * pScaleFactor
 				MyViewPort.Height = Def.Height * pScaleFactor
 				MyViewPort.CenterPoint = New Point3d(MyViewPort.Width / 2.0, MyViewPort.Height / 2.0, 0)
-				DirectCast(MyViewPort, Entity).LayerId = VPLayerId
+				MyViewPort.LayerId = VPLayerId
 
 				btr.AppendEntity(MyViewPort)
 				trAct.AddNewlyCreatedDBObject(MyViewPort, True)
@@ -421,7 +419,7 @@ Public Class AcScriptObjects_CADPLOT_LayoutFromBlock
 			pPlotConfigName = Layout.PlotConfigurationName
 			pPlotPaperSize = Layout.PlotPaperSize
 			Dim tmpNewPageSetup As New PlotSettings(Layout.ModelType)
-			DirectCast(tmpNewPageSetup, RXObject).CopyFrom(Layout)
+			tmpNewPageSetup.CopyFrom(Layout)
 			Dim tmpDict As DBDictionary = DirectCast(TrAct.GetObject(Layout.Database.PlotSettingsDictionaryId, OpenMode.ForWrite), DBDictionary)
 			tmpDict.SetAt(pName, tmpNewPageSetup)
 			TrAct.AddNewlyCreatedDBObject(tmpNewPageSetup, True)
@@ -451,10 +449,8 @@ Public Class AcScriptObjects_CADPLOT_LayoutFromBlock
 				Dim tmpDictOfPageSettings As DBDictionary = DirectCast(trAct.GetObject(AcadDoc.Database.PlotSettingsDictionaryId, OpenMode.ForRead), DBDictionary)
 				For Each Entry As DBDictionaryEntry In tmpDictOfPageSettings
 					If Entry.Key.ToUpper = PageSetupName.ToUpper Then
-						Dim tmpObj As DBObject = trAct.GetObject(Entry.Value, OpenMode.ForRead)
-						Dim tmpPageSetup As PlotSettings = CType(tmpObj, PlotSettings)
-						Dim tmpNewSep As New myPageSetup(trAct, tmpPageSetup)
-						tmpPageSetupDef = tmpNewSep
+						Dim tmpPageSetup As PlotSettings = CType(trAct.GetObject(Entry.Value, OpenMode.ForRead), PlotSettings)
+						tmpPageSetupDef = New myPageSetup(trAct, tmpPageSetup)
 						Exit For
 					End If
 				Next
@@ -463,10 +459,8 @@ Public Class AcScriptObjects_CADPLOT_LayoutFromBlock
 					Dim tmpDictOfLayouts As DBDictionary = DirectCast(trAct.GetObject(AcadDoc.Database.LayoutDictionaryId, OpenMode.ForRead), DBDictionary)
 					For Each Entry As DBDictionaryEntry In tmpDictOfLayouts
 						If Entry.Key.ToUpper = PageSetupName.ToUpper Then
-							Dim tmpObj As DBObject = trAct.GetObject(Entry.Value, OpenMode.ForRead)
-							Dim tmpLayout As Layout = CType(tmpObj, Layout)
-							Dim tmpNewSep As New myPageSetup(trAct, tmpLayout)
-							tmpPageSetupDef = tmpNewSep
+							Dim tmpLayout As Layout = CType(trAct.GetObject(Entry.Value, OpenMode.ForRead), Layout)
+							tmpPageSetupDef = New myPageSetup(trAct, tmpLayout)
 							Exit For
 						End If
 					Next
@@ -539,7 +533,7 @@ Public Class AcScriptObjects_CADPLOT_LayoutFromBlock
 					' The clone is turned back by its own rotation about its insertion point,
 					' so its extents are axis-aligned and give the real length and height
 					' rather than the larger box around a rotated outline.
-					Dim mtrxOrgRotZ As Matrix3d = Matrix3d.Rotation(-tmpBr.Rotation, New Vector3d(0, 0, 1), tmpBr.Position)
+					Dim mtrxOrgRotZ As Matrix3d = Matrix3d.Rotation(-tmpBr.Rotation, Vector3d.ZAxis, tmpBr.Position)
 					tmpBRClone.TransformBy(mtrxOrgRotZ)
 
 					If tmpBRClone.AttributeCollection IsNot Nothing Then
@@ -548,17 +542,17 @@ Public Class AcScriptObjects_CADPLOT_LayoutFromBlock
 							' The tag is matched with Like, so the property may hold
 							' wildcards. If several tags match, the last one read sets the
 							' name.
-							If attRef.Tag.ToUpper Like LayoutFromAtt.ToUpper Then pID = CType(attRef, DBText).TextString
+							If attRef.Tag.ToUpper Like LayoutFromAtt.ToUpper Then pID = attRef.TextString
 							' Attribute text is blanked on the clone only, so text width does
 							' not enlarge the extents. The clone is never added to the
 							' database, so the drawing keeps its values.
-							If CType(attRef, DBText).TextString.Length > 0 Then CType(attRef, DBText).TextString = ""
+							If attRef.TextString.Length > 0 Then attRef.TextString = ""
 						Next
 					End If
 
 					Dim tmpExts As Extents3d = tmpBRClone.GeometricExtents
 
-					Dim mtrxRotZBack As Matrix3d = Matrix3d.Rotation(tmpBr.Rotation, New Vector3d(0, 0, 1), tmpBr.Position)
+					Dim mtrxRotZBack As Matrix3d = Matrix3d.Rotation(tmpBr.Rotation, Vector3d.ZAxis, tmpBr.Position)
 					' The centre is taken in the unrotated frame, then turned forward again to
 					' land on the block's world position.
 					pPntCenter = New Point3d(
@@ -641,8 +635,7 @@ Public Class AcScriptObjects_CADPLOT_LayoutFromBlock
 
 				'Modelspace auslesen
 				If tmpOK Then
-					For Each itm In tmpBlSel
-						Dim tmpObjID As New ObjectId() : tmpObjID = itm
+					For Each tmpObjID As ObjectId In tmpBlSel
 
 						Dim tmpLayoutDef As New myLayoutDef(trAct, tmpObjID, AttNameForLayoutName)
 						If tmpLayoutDef.isValid Then

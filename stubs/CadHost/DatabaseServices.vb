@@ -189,11 +189,10 @@ Namespace Teigha.DatabaseServices
         Private ReadOnly Entities As New List(Of ObjectId)
 
         ''' <summary>Adds Entity to this block, on the current layer unless it has one.</summary>
-        Public Function AppendEntity(Entity As Entity) As ObjectId
+        Public Sub AppendEntity(Entity As Entity)
             Entities.Add(Entity.AddTo(Database))
             If Not Entity.LayerId.IsValid Then Entity.LayerId = Database.Clayer
-            Return Entity.ObjectId
-        End Function
+        End Sub
 
         Public Function GetEnumerator() As IEnumerator(Of ObjectId) Implements IEnumerable(Of ObjectId).GetEnumerator
             Return Entities.GetEnumerator()
@@ -210,10 +209,9 @@ Namespace Teigha.DatabaseServices
 
         Friend ReadOnly Entries As New Dictionary(Of String, ObjectId)(StringComparer.OrdinalIgnoreCase)
 
-        Public Function SetAt(Key As String, Value As DBObject) As ObjectId
+        Public Sub SetAt(Key As String, Value As DBObject)
             Entries(Key) = Value.AddTo(Database)
-            Return Value.ObjectId
-        End Function
+        End Sub
 
         ''' <summary>Yields a DBDictionaryEntry for each entry.</summary>
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
